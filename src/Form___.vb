@@ -183,6 +183,7 @@ LErr:
 
     Private Function Get_下载网络文件(ByVal fileurl As String, ByVal localfile As String) As Boolean
 
+        On Error GoTo LErr
         Dim myBuffData(512) As Byte
         Dim startTime As DateTime = DateAndTime.Now
         Dim st As String
@@ -208,7 +209,7 @@ LErr:
             Dim iSpan As Integer = DateAndTime.DateDiff(DateInterval.Second, startTime, DateAndTime.Now)
             lDwnFileSize += iByteSize
             lByteIncreased += iByteSize
-            If iSpan >= 1 Then
+            If iSpan >= 1 AndAlso dwFileSize > 0 Then
                 Dim sd As String
                 sd = Math.Round((lDwnFileSize / dwFileSize) * 100.0, 2)
                 txtState.Text = "已下载：" & sd & " %"
@@ -223,6 +224,11 @@ LErr:
         txtState.Text = "下载完成！"
         myWriteStream.Close()
         myReadStream.Close()
+        response.Close()
         Return True
+LErr:
+        If myWriteStream IsNot Nothing Then myWriteStream.Close()
+        If response IsNot Nothing Then response.Close()
+        Get_下载网络文件 = False
     End Function
 End Class

@@ -11,6 +11,7 @@ Public Class UpdaterTests
     ReadOnly Requests As New List(Of String)
     ReadOnly Port As Integer
     Dim Zip As Byte() = MakeZip("data.txt", "new", "new.txt", "added")
+    Dim Chunked As Boolean
     Dim Updater As Process
 
     Sub New()
@@ -27,14 +28,16 @@ Public Class UpdaterTests
         Call New Thread(AddressOf Serve) With {.IsBackground = True}.Start()
     End Sub
 
-    ' Serves version 2.0 and update.zip, the zip in two parts 1.5 s apart so that the progress branch runs.
+    ' Serves version 2.0 and update.zip, the zip in two parts 1.5 s apart so that the progress branch runs;
+    ' without Content-Length when Chunked, and update.zip not found when Zip is Nothing.
     Sub Serve()
         Try
             Do
                 Dim c = Server.GetContext()
                 SyncLock Requests : Requests.Add(c.Request.Url.AbsolutePath) : End SyncLock
                 Dim body = If(c.Request.Url.AbsolutePath = "/update.zip", Zip, Text.Encoding.UTF8.GetBytes("VE=2.0" & vbCrLf & "ZP=http://127.0.0.1:" & Port & "/update.zip" & vbCrLf))
-                c.Response.ContentLength64 = body.Length
+                If body Is Nothing Then c.Response.StatusCode = 404 : body = {}
+                If Chunked Then c.Response.SendChunked = True Else c.Response.ContentLength64 = body.Length
                 c.Response.OutputStream.Write(body, 0, body.Length \ 2)
                 c.Response.OutputStream.Flush()
                 If body Is Zip Then Thread.Sleep(1500)
@@ -103,8 +106,9 @@ Public Class UpdaterTests
         Assert.Empty(Requests)
     End Sub
 
-    <Fact>
-    Sub NewerVersion_DownloadsUpdateZipAndWaitsForConfirm()
+    <Theory, InlineData(False), InlineData(True)>
+    Sub NewerVersion_DownloadsUpdateZipAndWaitsForConfirm(chunked As Boolean)
+        Me.Chunked = chunked
         Zip = New Byte(20000) {}
         Call New Random(1).NextBytes(Zip)
         StartUpdater()
@@ -114,17 +118,20 @@ Public Class UpdaterTests
         Assert.False(Updater.HasExited)
     End Sub
 
-    <Theory, InlineData(True), InlineData(False)>
-    Sub SameVersionOrNoServer_EndsWithoutUpdateZip(serverUp As Boolean)
-        If serverUp Then SaveSetting("MainApp", "Settings", "myset_000", "2.0") Else Server.Stop()
+    ' stored: the version that the main program stored; serverState: "down", "no zip" or "up".
+    <Theory, InlineData("2.0", "up", "/version.txt"), InlineData("0", "down", ""), InlineData("0", "no zip", "/version.txt /update.zip")>
+    Sub NoNewerVersionOrNoServer_EndsWithoutUpdateZip(stored As String, serverState As String, requested As String)
+        SaveSetting("MainApp", "Settings", "myset_000", stored)
+        If serverState = "down" Then Server.Stop()
+        If serverState = "no zip" Then Zip = Nothing
         Try
             StartUpdater()
             AnswerMessage()
         Finally
-            If serverUp Then DeleteSetting("MainApp", "Settings", "myset_000")
+            DeleteSetting("MainApp", "Settings", "myset_000")
         End Try
         Assert.False(File.Exists(InDir("update.zip")))
-        Assert.Equal(If(serverUp, {"/version.txt"}, {}), Requests)
+        Assert.Equal(requested, String.Join(" ", Requests))
     End Sub
 
     <Fact>
