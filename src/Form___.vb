@@ -45,7 +45,8 @@ Public Class Form_升级
         Exename = Microsoft.VisualBasic.Right(Lines(1), Len(Lines(1)) - 3)
         myver = GetSetting(Exename, "Settings", "myset_000", 0)
 
-        If myver < upver Then
+        Dim myv, upv As Version
+        If If(Version.TryParse(myver, myv) And Version.TryParse(upver, upv), myv < upv, myver < upver) Then
             Dim DelPath As String = Combine(GetCurrentDirectory, "tempUnzip")
             If FileIO.FileSystem.DirectoryExists(DelPath) Then FileIO.FileSystem.DeleteDirectory(DelPath, FileIO.DeleteDirectoryOption.DeleteAllContents)
             myurl = Microsoft.VisualBasic.Right(Ss(1), Len(Ss(1)) - 3)

@@ -119,7 +119,8 @@ Public Class UpdaterTests
     End Sub
 
     ' stored: the version that the main program stored; serverState: "down", "no zip" or "up".
-    <Theory, InlineData("2.0", "up", "/version.txt"), InlineData("0", "down", ""), InlineData("0", "no zip", "/version.txt /update.zip")>
+    <Theory, InlineData("2.0", "up", "/version.txt"), InlineData("10.0", "up", "/version.txt"),
+        InlineData("0", "down", ""), InlineData("0", "no zip", "/version.txt /update.zip")>
     Sub NoNewerVersionOrNoServer_EndsWithoutUpdateZip(stored As String, serverState As String, requested As String)
         SaveSetting("MainApp", "Settings", "myset_000", stored)
         If serverState = "down" Then Server.Stop()
