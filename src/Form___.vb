@@ -97,6 +97,7 @@ ErrExit1:
             If File.Exists(orgFile) Then
                 File.Delete(orgFile)
             End If
+            CreateDirectory(GetDirectoryName(orgFile))
             File.Copy(targetFile, orgFile)
         Next
 

@@ -10,7 +10,7 @@ Public Class UpdaterTests
     ReadOnly Server As New HttpListener()
     ReadOnly Requests As New List(Of String)
     ReadOnly Port As Integer
-    Dim Zip As Byte() = MakeZip("data.txt", "new", "new.txt", "added")
+    Dim Zip As Byte() = MakeZip("data.txt", "new", "new.txt", "added", "lang/zh.txt", "added")
     Dim Chunked As Boolean
     Dim Updater As Process
 
@@ -143,6 +143,7 @@ Public Class UpdaterTests
         Assert.True(Updater.WaitForExit(15000), "the updater did not end")
         Assert.Equal("new", File.ReadAllText(InDir("data.txt")))
         Assert.Equal("added", File.ReadAllText(InDir("new.txt")))
+        Assert.Equal("added", File.ReadAllText(InDir("lang/zh.txt")))
         Assert.False(File.Exists(InDir("update.zip")))
         Assert.False(Directory.Exists(InDir("tempUnzip")))
         For i = 1 To 40
