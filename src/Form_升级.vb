@@ -30,7 +30,7 @@ Public Class Form_升级
         Dim sr As New System.IO.StreamReader(fs1)
         Dim S1 As String
         S1 = sr.ReadToEnd()
-        Dim Lines() As String = Split(S1, Chr(13) & Chr(10))
+        Dim Lines() As String = Split(S1, vbCrLf)
         fs1.Close()
         sr.Close()
 
@@ -40,7 +40,7 @@ Public Class Form_升级
 
         If upinfo = "" Then GoTo ErrExit1
 
-        Dim Ss() As String = Split(upinfo, Chr(13) & Chr(10))
+        Dim Ss() As String = Split(upinfo, vbCrLf)
         upver = Microsoft.VisualBasic.Right(Ss(0), Len(Ss(0)) - 3)
         Exename = Microsoft.VisualBasic.Right(Lines(1), Len(Lines(1)) - 3)
         myver = GetSetting(Exename, "Settings", "myset_000", 0)
@@ -108,7 +108,7 @@ ErrExit1:
         exeFile = Application.StartupPath & "\" & Exename & ".exe"
 
         If File.Exists(exeFile) Then
-            Shell(exeFile, 2)
+            Shell(exeFile, AppWinStyle.MinimizedFocus)
         End If
 
         Me.Close()
