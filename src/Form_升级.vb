@@ -85,8 +85,6 @@ ErrExit1:
         Dim targetDirectory = Combine(GetCurrentDirectory, "tempUnzip")
         If FileIO.FileSystem.DirectoryExists(targetDirectory) Then FileIO.FileSystem.DeleteDirectory(targetDirectory, FileIO.DeleteDirectoryOption.DeleteAllContents)
 
-        Dim baseDirectory As String = GetCurrentDirectory()
-
         ZipFile.ExtractToDirectory(zipPath, targetDirectory)
 
 
@@ -124,7 +122,7 @@ LClick:
     Public Function Get_网络文本(myurl As String) As String
 
         On Error GoTo LErr
-        Dim mytext, ss As String, myret As String
+        Dim myret As String
         Dim myRequest As HttpWebRequest
         Dim myResponse As HttpWebResponse
         Dim myMycls As StreamReader
@@ -173,7 +171,6 @@ LErr:
         openFileDialog1.Filter = "压缩文件|*.zip"
         Dim result As DialogResult = openFileDialog1.ShowDialog() ' Show the dialog.
         If result = System.Windows.Forms.DialogResult.OK Then ' Test result.
-            Dim targetDirectory As String = openFileDialog1.FileName + ".extract"
             ZipFile.ExtractToDirectory(openFileDialog1.FileName, Application.StartupPath)
 
             Process.Start("explorer", Application.StartupPath)
@@ -188,21 +185,16 @@ LErr:
         On Error GoTo LErr
         Dim myBuffData(512) As Byte
         Dim startTime As DateTime = DateAndTime.Now
-        Dim st As String
         Dim request As System.Net.HttpWebRequest
         request = DirectCast(System.Net.WebRequest.Create(fileurl), System.Net.HttpWebRequest)
         request.Timeout = 10000
         Dim response As System.Net.HttpWebResponse
         response = DirectCast(request.GetResponse(), System.Net.HttpWebResponse)
 
-        Dim hs As System.Net.WebHeaderCollection
-        hs = response.Headers
-        Dim dwFileSize As Long = hs.Get("Content-Length")
+        Dim dwFileSize As Long = response.Headers.Get("Content-Length")
         Dim myReadStream As Stream = response.GetResponseStream()
         Dim myWriteStream As New FileStream(Application.StartupPath & "\" & localfile, System.IO.FileMode.Create)
         Dim lDwnFileSize As Long = 0
-        Dim lByteIncreased As Long = 0
-        Dim lCountNum As Long = 0
         Dim iByteSize As Long
 
         iByteSize = myReadStream.Read(myBuffData, 0, myBuffData.Length)
@@ -210,7 +202,6 @@ LErr:
             myWriteStream.Write(myBuffData, 0, iByteSize)
             Dim iSpan As Integer = DateAndTime.DateDiff(DateInterval.Second, startTime, DateAndTime.Now)
             lDwnFileSize += iByteSize
-            lByteIncreased += iByteSize
             If iSpan >= 1 AndAlso dwFileSize > 0 Then
                 Dim sd As String
                 sd = Math.Round((lDwnFileSize / dwFileSize) * 100.0, 2)
@@ -218,7 +209,6 @@ LErr:
                 ProgressBar_下载进度.Value = sd
 
                 startTime = DateAndTime.Now
-                lByteIncreased = 0
             End If
             Application.DoEvents()
             iByteSize = myReadStream.Read(myBuffData, 0, myBuffData.Length)
