@@ -125,18 +125,18 @@ LClick:
         Dim myret As String
         Dim myRequest As HttpWebRequest
         Dim myResponse As HttpWebResponse
-        Dim myMycls As StreamReader
+        Dim myReader As StreamReader
         Application.DoEvents()
         myRequest = WebRequest.Create(myurl)
         myRequest.Timeout = 5000
         myRequest.ReadWriteTimeout = 3000
         myRequest.ContinueTimeout = 3000
         myResponse = myRequest.GetResponse
-        myMycls = New StreamReader(myResponse.GetResponseStream, System.Text.Encoding.Default)
+        myReader = New StreamReader(myResponse.GetResponseStream, System.Text.Encoding.Default)
         Application.DoEvents()
-        If Not IsNothing(myMycls) Then
-            myret = myMycls.ReadToEnd
-            myMycls.Close()
+        If Not IsNothing(myReader) Then
+            myret = myReader.ReadToEnd
+            myReader.Close()
         Else
             myret = ""
         End If
